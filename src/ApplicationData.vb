@@ -2,7 +2,7 @@ Imports System.data
 Imports System.io
 Public Class ApplicationData
 
-    Dim msAppPath As String = IO.Path.GetDirectoryName(Reflection.Assembly.GetExecutingAssembly.GetName.CodeBase)
+    Dim msAppPath As String = IO.Path.GetDirectoryName(Reflection.Assembly.GetExecutingAssembly.Location)
 
     Dim xsdApplicationData As String = msAppPath & "\Callingcard.xsd"
     Dim xmlApplicationData As String = msAppPath & "\Callingcard.xml"
