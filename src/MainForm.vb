@@ -77,7 +77,6 @@ Public Class MainForm
 
         If lstCards.SelectedValue Is Nothing Then Return
         drCard = mAppData.GetRow(lstCards.SelectedValue)
-        If drCard Is Nothing Then Return
         For iIndex = 0 To asColumns.Length - 1
             atxtFields(iIndex).Text = drCard(asColumns(iIndex)).ToString
         Next
