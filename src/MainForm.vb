@@ -86,12 +86,10 @@ Public Class MainForm
         If sender Is txtName Then SetTextMode() Else SetNumberMode()
     End Sub
 
-    Private Sub mnuCall_Click(ByVal sender As Object, ByVal e As EventArgs)
+    Private Function ReadCard() As PhoneCard
         Dim stCard As PhoneCard
-        Dim stCallInfo As New PhoneMakeCallInfo
-        Dim sDestAddress As String
 
-        '* the chosen card, pauses and dial sequence as digits
+        '* the card in the fields, pauses and dial sequence as digits
         stCard.CardName = txtName.Text
         stCard.AccessNumber = txtAccessNo.Text
         stCard.Pin = txtPin.Text
@@ -99,6 +97,13 @@ Public Class MainForm
         stCard.Pause2 = Val(txtPause2.Text)
         stCard.Prefix = txtPrefix.Text
         stCard.DialSequence = Val(txtDialSeq.Text)
+        Return stCard
+    End Function
+
+    Private Sub mnuCall_Click(ByVal sender As Object, ByVal e As EventArgs)
+        Dim stCard As PhoneCard = ReadCard()
+        Dim stCallInfo As New PhoneMakeCallInfo
+        Dim sDestAddress As String
 
         '* access number, pauses, then PIN before or after the number
         sDestAddress = stCard.AccessNumber & New String(","c, stCard.Pause1)
@@ -118,12 +123,16 @@ Public Class MainForm
     End Sub
 
     Private Sub mnuNew_Click(ByVal sender As Object, ByVal e As EventArgs)
-        mAppData.Add(txtName.Text, txtAccessNo.Text, txtPin.Text, Val(txtPause1.Text), Val(txtPause2.Text), txtPrefix.Text, Val(txtDialSeq.Text))
+        Dim stCard As PhoneCard = ReadCard()
+
+        mAppData.Add(stCard.CardName, stCard.AccessNumber, stCard.Pin, stCard.Pause1, stCard.Pause2, stCard.Prefix, stCard.DialSequence)
         LoadCards()
     End Sub
 
     Private Sub mnuSave_Click(ByVal sender As Object, ByVal e As EventArgs)
-        mAppData.Edit(lstCards.SelectedValue, txtName.Text, txtAccessNo.Text, txtPin.Text, Val(txtPause1.Text), Val(txtPause2.Text), txtPrefix.Text, Val(txtDialSeq.Text))
+        Dim stCard As PhoneCard = ReadCard()
+
+        mAppData.Edit(lstCards.SelectedValue, stCard.CardName, stCard.AccessNumber, stCard.Pin, stCard.Pause1, stCard.Pause2, stCard.Prefix, stCard.DialSequence)
         LoadCards()
     End Sub
 
