@@ -43,10 +43,14 @@ Public Class ApplicationData
         '* read schema into dataset
         mds_ApplicationData.ReadXmlSchema(xsdApplicationData)
 
-        '* try to read XML file into dataset
+        '* try to read XML file into dataset; one that is there but can't be read is kept as it is
         Try
             mds_ApplicationData.ReadXml(xmlApplicationData)
-        Catch
+        Catch ex As Exception
+            If File.Exists(xmlApplicationData) Then
+                MsgBox(ex.Message, vbExclamation + vbOKOnly, "Error")
+                Return -1
+            End If
         End Try
 
         Try
