@@ -1,5 +1,5 @@
-Imports System.data
-Imports System.io
+Imports System.Data
+Imports System.IO
 Public Class ApplicationData
 
     Dim msAppPath As String = IO.Path.GetDirectoryName(Reflection.Assembly.GetExecutingAssembly.Location)
