@@ -40,8 +40,7 @@ Module Common
 
     Public Function SetTextMode() As Integer
         Try
-            Dim i As Integer = GetFocus()
-            Return SendMessage(i, EM_SETINPUTMODE, 0, EIM_TEXT)
+            Return SendMessage(GetFocus(), EM_SETINPUTMODE, 0, EIM_TEXT)
         Catch ex As Exception
             MessageBox.Show("Could not set text mode!")
             Return -1
@@ -50,8 +49,7 @@ Module Common
     End Function
     Public Function SetNumberMode() As Integer
         Try
-            Dim i As Integer = GetFocus()
-            Return SendMessage(i, EM_SETINPUTMODE, 0, EIM_NUMBERS)
+            Return SendMessage(GetFocus(), EM_SETINPUTMODE, 0, EIM_NUMBERS)
         Catch ex As Exception
             MessageBox.Show("Could not set number mode!")
             Return -1
@@ -168,15 +166,13 @@ Module Common
 
     Public Sub ExecuteApp(ByVal sAppPath As String)
 
-        Dim val As String
-        val = sAppPath
-        Dim bytes As Integer = ((val.Length * 2) + 2)
+        Dim bytes As Integer = sAppPath.Length * 2 + 2
         ' Allocate Memory 
         Dim ptr As IntPtr = LocalAlloc(LMEM_ZEROINIT, bytes)
         Dim ex As New SHELLEXECUTEINFO
         Try
             ' Initialize unmanaged memory to hold the array. 
-            Marshal.Copy(System.Text.ASCIIEncoding.Unicode.GetBytes(val), 0, ptr, bytes - 2)
+            Marshal.Copy(System.Text.ASCIIEncoding.Unicode.GetBytes(sAppPath), 0, ptr, bytes - 2)
             ex.cbSize = 60
             ex.dwHotKey = 0
             ex.fMask = 0
