@@ -172,7 +172,7 @@ Module Common
         Dim ex As New SHELLEXECUTEINFO
         Try
             ' Initialize unmanaged memory to hold the array. 
-            Marshal.Copy(System.Text.ASCIIEncoding.Unicode.GetBytes(sAppPath), 0, ptr, bytes - 2)
+            Marshal.Copy(System.Text.Encoding.Unicode.GetBytes(sAppPath), 0, ptr, bytes - 2)
             ex.cbSize = 60
             ex.dwHotKey = 0
             ex.fMask = 0
