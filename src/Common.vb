@@ -169,24 +169,24 @@ Module Common
         Dim bytes As Integer = sAppPath.Length * 2 + 2
         ' Allocate Memory 
         Dim ptr As IntPtr = LocalAlloc(LMEM_ZEROINIT, bytes)
-        Dim ex As New SHELLEXECUTEINFO
+        Dim stExecInfo As New SHELLEXECUTEINFO
         Try
             ' Initialize unmanaged memory to hold the array. 
             Marshal.Copy(System.Text.Encoding.Unicode.GetBytes(sAppPath), 0, ptr, bytes - 2)
-            ex.cbSize = 60
-            ex.dwHotKey = 0
-            ex.fMask = 0
-            ex.hIcon = IntPtr.Zero
-            ex.hInstApp = IntPtr.Zero
-            ex.hProcess = IntPtr.Zero
-            ex.lpClass = IntPtr.Zero
-            ex.lpDirectory = IntPtr.Zero
-            ex.lpIDList = IntPtr.Zero
-            ex.lpParameters = IntPtr.Zero
-            ex.lpVerb = IntPtr.Zero
-            ex.nShow = 0
-            ex.lpFile = ptr
-            ShellExecuteEx(ex)
+            stExecInfo.cbSize = 60
+            stExecInfo.dwHotKey = 0
+            stExecInfo.fMask = 0
+            stExecInfo.hIcon = IntPtr.Zero
+            stExecInfo.hInstApp = IntPtr.Zero
+            stExecInfo.hProcess = IntPtr.Zero
+            stExecInfo.lpClass = IntPtr.Zero
+            stExecInfo.lpDirectory = IntPtr.Zero
+            stExecInfo.lpIDList = IntPtr.Zero
+            stExecInfo.lpParameters = IntPtr.Zero
+            stExecInfo.lpVerb = IntPtr.Zero
+            stExecInfo.nShow = 0
+            stExecInfo.lpFile = ptr
+            ShellExecuteEx(stExecInfo)
             LocalFree(ptr)
         Catch exc As Exception
             MessageBox.Show(exc.Message)
@@ -238,7 +238,7 @@ Module Common
     Public Function PhoneMakeCall(ByRef ppmci As PhoneMakeCallInfo) As IntPtr
     End Function
 
-    Declare Function ShellExecuteEx Lib "coredll.dll" (ByRef ex As SHELLEXECUTEINFO) As Integer
+    Declare Function ShellExecuteEx Lib "coredll.dll" (ByRef pExecInfo As SHELLEXECUTEINFO) As Integer
 
     Public Structure PhoneCard
         Dim CardName As String
