@@ -19,12 +19,11 @@ Public Class ApplicationDataTests
         Assert.Equal("Work", mAppData.GetRow(iSecondKey)("name"))
 
         '* a data file that can't be read is kept, not overwritten with the new card alone
-        Dim sDataFile As String = IO.Path.Combine(IO.Path.GetDirectoryName(GetType(ApplicationData).Assembly.Location), "Callingcard.xml")
-        Dim sCutShort As String = IO.File.ReadAllText(sDataFile).Substring(0, 20)
-        IO.File.WriteAllText(sDataFile, sCutShort)
+        Dim sCutShort As String = IO.File.ReadAllText(DataFile).Substring(0, 20)
+        IO.File.WriteAllText(DataFile, sCutShort)
         Assert.Equal("Error;", CloseBoxes(Sub() iKey = mAppData.Add("Away", "0800333", "", 0, 0, "", 0)))
         Assert.Equal(-1, iKey)
-        Assert.Equal(sCutShort, IO.File.ReadAllText(sDataFile))
+        Assert.Equal(sCutShort, IO.File.ReadAllText(DataFile))
     End Sub
 
     <Fact>

@@ -1,8 +1,11 @@
 Module TestSupport
 
+    '* the card data file beside the program
+    Public ReadOnly DataFile As String = IO.Path.Combine(IO.Path.GetDirectoryName(GetType(ApplicationData).Assembly.Location), "Callingcard.xml")
+
     '* a new start: no Callingcard.xml and no Options value in the registry
     Public Sub ResetState()
-        IO.File.Delete(IO.Path.Combine(IO.Path.GetDirectoryName(GetType(ApplicationData).Assembly.Location), "Callingcard.xml"))
+        IO.File.Delete(DataFile)
         Microsoft.Win32.Registry.CurrentUser.DeleteSubKeyTree(RegSettingsPath, False)
     End Sub
 
